@@ -36,7 +36,8 @@ Namespace AutoprovLibs.Sandbox.MiaProvisioing
         Function BuildConfigurationXML(ByVal x As HandlerRequest) As XmlDocument
             Dim xDoc As New XmlDocument
             Using w = xDoc.CreateNavigator.AppendChild
-                Call New Serialization.XmlSerializer(GetType(HandlerRequest)).Serialize(w, x)
+                Dim s As New Serialization.XmlSerializer(GetType(HandlerRequest))
+                s.Serialize(w, x)
             End Using
             Return xDoc
         End Function

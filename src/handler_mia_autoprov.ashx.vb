@@ -59,23 +59,23 @@ Start:
         x.License.HasThisInstallationBeenActivated = PhoneStatus
         x.License.WaitingPeriodDaysSinceLastSuccessfulLicCheck = "45"
 
-        Dim tmpList As System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
-        tmpList = New System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
-        With tmpList
+        Dim webLicURLs As System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
+        webLicURLs = New System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
+        With webLicURLs
             .Add(New AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL With {.SetValue = 4, .URL = "http://val.host-a.example/NinjaAutoprovWebService/svc.aspx"})
             .Add(New AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL With {.SetValue = 4, .URL = "http://val.host-b.example/NinjaAutoprovWebService/svc.aspx"})
             .Add(New AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL With {.SetValue = 4, .URL = "http://val.host-c.example/NinjaAutoprovWebService/svc.aspx"})
         End With
 
-        Dim tmpList2 As System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
-        tmpList2 = New System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
-        With tmpList2
+        Dim licURLs As System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
+        licURLs = New System.Collections.Generic.List(Of AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL)
+        With licURLs
             .Add(New AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL With {.SetValue = 4, .URL = "https://www.host-b.example/NinjaAutoprov/license.aspx?test=1&test=2&datenbankvalue=<dbssss[tblname[xy]]"})
             .Add(New AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing.URL With {.SetValue = 4, .URL = "https://fallback.host-b.example/NinjaAutoprov/license.aspx"})
         End With
 
 
-        x.Licensing = New AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing() With {.WebLicURLs = tmpList, .LicURLs = tmpList2}
+        x.Licensing = New AutoprovLibs.Sandbox.MiaProvisioing.HandlerRequest.c_Licensing() With {.WebLicURLs = webLicURLs, .LicURLs = licURLs}
 
         Dim xDoc As System.Xml.XmlDocument = AutoprovLibs.Sandbox.MiaProvisioing.Tools.BuildConfigurationXML(x)
 

@@ -33,11 +33,11 @@ Namespace AutoprovLibs.Sandbox.MiaProvisioing
     End Class
 
     Public Module Tools
-        Function BuildConfigurationXML(ByVal x As HandlerRequest) As XmlDocument
+        Function BuildConfigurationXML(ByVal request As HandlerRequest) As XmlDocument
             Dim xDoc As New XmlDocument
             Using w = xDoc.CreateNavigator.AppendChild
                 Dim s As New Serialization.XmlSerializer(GetType(HandlerRequest))
-                s.Serialize(w, x)
+                s.Serialize(w, request)
             End Using
             Return xDoc
         End Function

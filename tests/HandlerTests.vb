@@ -15,11 +15,11 @@ Public Class HandlerTests
 
     <Fact>
     Sub ActivePhoneGetsItsLicence()
-        Dim x As XmlNode = Post("K1", "{""GUID"": ""g1"", ""CustomerNumber"": ""C9"", ""LicenseKey"": ""K1"", ""IsActive"": true, ""LicenseCounter"": 3, ""LicenseCodePhoneIds"": [{""PhoneId"": ""p1"", ""PhoneStatus"": 1}]}")
-        Dim License As XmlNode = x("License")
+        Dim response As XmlNode = Post("K1", "{""GUID"": ""g1"", ""CustomerNumber"": ""C9"", ""LicenseKey"": ""K1"", ""IsActive"": true, ""LicenseCounter"": 3, ""LicenseCodePhoneIds"": [{""PhoneId"": ""p1"", ""PhoneStatus"": 1}]}")
+        Dim License As XmlNode = response("License")
         Assert.Equal("C9 K1 3 3 1 1 f1 7 de", String.Join(" ", License("CustomerNumber").InnerText, License("LicenseKey").InnerText, License("CachedValueAvailableNumOfLicenses").InnerText, License("CachedValueTotalNumOfLicensesAllowed").InnerText, License("IsLicenseKeyActive").InnerText, License("HasThisInstallationBeenActivated").InnerText, License("SDKLicensedFunctionality").InnerText, License("PartnerID").InnerText, License("LanguageID").InnerText))
-        Assert.Equal(3, x.SelectNodes("Licensing/WebLicURLs/URL").Count)
-        Assert.Equal(2, x.SelectNodes("Licensing/LicURLs/URL").Count)
+        Assert.Equal(3, response.SelectNodes("Licensing/WebLicURLs/URL").Count)
+        Assert.Equal(2, response.SelectNodes("Licensing/LicURLs/URL").Count)
     End Sub
 
     <Fact>
